@@ -84,7 +84,7 @@ Public Class Extractor
                 DeCompressedndx = DeCompressedndx + 4096
             Else
 
-                Do
+                Do While Compndx <= dataStartPos
                     FlagByte = CompressedContainer(Compndx)
                     Compndx = Compndx + 1
                     For BitCount = 0 To 7
