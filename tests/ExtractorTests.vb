@@ -82,6 +82,21 @@ Public Class ExtractorTests
                      "Name=""VBAProject""" & vbCrLf, project.Code)
     End Sub
 
+    ''' <summary>
+    ''' sample-cp932.bin: the project name, help path and module text are in code page 932, the dir
+    ''' stream has the optional compatibility version record, and the module has only the code page
+    ''' name record, not the Unicode one.
+    ''' </summary>
+    <Fact>
+    Public Sub DirRecordsAndModulesAreReadInTheProjectCodePage()
+        Dim files = ByFileName(Extract("sample-cp932.bin"))
+
+        Assert.Equal({"Module1.bas", "PublicClass.cls", "売上集計.vbp"}, files.Keys.OrderBy(Function(name) name, StringComparer.Ordinal))
+        Assert.Equal("Attribute VB_Name = ""Module1""" & vbCrLf & "Option Explicit" & vbCrLf & vbCrLf & "Public Sub Greet()" & vbCrLf &
+                     "    MsgBox ""こんにちは、世界""" & vbCrLf & "End Sub" & vbCrLf, files("Module1.bas"))
+        Assert.EndsWith("Module=Module1; Module1.bas" & vbCrLf & "Name=""売上集計""" & vbCrLf, files("売上集計.vbp"))
+    End Sub
+
     <Fact>
     Public Sub SourcesThatCannotBeReadAreRefused()
         Dim folder = Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), Path.GetRandomFileName())).FullName
@@ -94,7 +109,11 @@ Public Class ExtractorTests
         File.WriteAllText(notCompound, "This is a plain text file, not a compound file.")
 
         Assert.Throws(Of FileNotFoundException)(Function() New Extractor(Path.Combine(folder, "missing.xls")).Execute())
-        Assert.Throws(Of NotSupportedException)(Function() New Extractor(Path.Combine(Samples, "expected", "Module1.txt")).Execute())
+        Dim unsupported = Path.ChangeExtension(notCompound, ".txt")
+        File.Copy(notCompound, unsupported)
+        Assert.Throws(Of NotSupportedException)(Function() New Extractor(unsupported).Execute())
+        ' The refused source is closed again.
+        File.Open(unsupported, FileMode.Open, FileAccess.ReadWrite, FileShare.None).Dispose()
         Dim missingPart = Assert.Throws(Of ApplicationException)(Function() New Extractor(noVbaProject).Execute())
         Assert.Contains("vbaProject.bin", missingPart.Message)
         Dim invalid = Assert.Throws(Of ApplicationException)(Function() New Extractor(notCompound).Execute())

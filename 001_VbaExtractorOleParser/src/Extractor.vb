@@ -128,9 +128,9 @@ nxtchunk:
     Function Execute() As List(Of Vb6File)
         Dim finder = New VbaComponentFinder(sourceFilePath)
 
-        Me.str = finder.VbaFileStream
-
         Try
+            Me.str = finder.VbaFileStream
+
             Dim srcFiles As List(Of Types.Vb6File)
 
             OnMessage("Starting..")
@@ -245,7 +245,7 @@ nxtchunk:
 
         For i = LBound(Modules) + 1 To UBound(Modules)
             With Modules(i)
-                Stream = ExtractStream(.Name)
+                Stream = ExtractStream(.StreamName)
                 For j = 1 To UBound(Stream) - .Offset
                     Stream(j) = Stream(j + .Offset)
                 Next j
@@ -253,7 +253,7 @@ nxtchunk:
                 CompressedContainerndx = 1
 
                 DecompressContainer(Stream, CompressedContainerndx, DecompressedData)
-                temp = New ASCIIEncoding().GetString(DecompressedData)
+                temp = Encoding.GetEncoding(Project.Codepage).GetString(DecompressedData)
                 Dim srcfile = CreateFile(.Type, .Name, .Name, temp)
 
                 compProj.SourceFiles.Add(srcfile)
@@ -463,6 +463,8 @@ nxtchunk:
         'PROJECTSYSKIND
         Project.SysKind = GetInt32(Stream, ndx + 6)
         ndx = ndx + 6 + Len(Project.SysKind)
+        'PROJECTCOMPATVERSION, optional
+        If GetInt16(Stream, ndx) = &H4A Then ndx = ndx + 6 + GetInt32(Stream, ndx + 2)
         'PROJECTLCID
         Project.Lcid = GetInt32(Stream, ndx + 6)
         ndx = ndx + 6 + Len(Project.Lcid)
@@ -475,7 +477,7 @@ nxtchunk:
         'Name
         Unicode = False
         Project.Name = GetString(Stream, ndx + 6, GetInt32(Stream, ndx + 2), Unicode)
-        ndx = ndx + 6 + Len(Project.Name)
+        ndx = ndx + 6 + GetInt32(Stream, ndx + 2)
         ndx = ndx + 6 + GetInt32(Stream, ndx + 2)
         'Description
         Unicode = True
@@ -484,7 +486,7 @@ nxtchunk:
         'HelpFile 1
         Unicode = False
         Project.HelpFilePath = GetString(Stream, ndx + 6, GetInt32(Stream, ndx + 2), Unicode)
-        ndx = ndx + 6 + Len(Project.HelpFilePath)
+        ndx = ndx + 6 + GetInt32(Stream, ndx + 2)
         'HelpFile 2
         ndx = ndx + 6 + GetInt32(Stream, ndx + 2)
         'HelpContext
@@ -526,8 +528,8 @@ nxtchunk:
                         End If
                     End If
                 Case &H3E
-                    References(UBound(References)) = New ProjectReferences
                     If Not Additional Then
+                        References(UBound(References)) = New ProjectReferences
                         References(UBound(References)).Name = GetString(Stream, ndx, Recordlen, True)
                     Else
                         References(UBound(References)).Control.ExtendedName = GetString(Stream, ndx, Recordlen, True)
@@ -587,19 +589,19 @@ nxtchunk:
                     'Abort
                 Case &H19 'MODULENAME
                     CurrentModule = CurrentModule + 1
-                    If Not String.IsNullOrWhiteSpace(Modules(CurrentModule).Name) Then
+                    If String.IsNullOrWhiteSpace(Modules(CurrentModule).Name) Then
                         Modules(CurrentModule).Name = GetString(Stream, ndx, Recordlen, False)
                     End If
                 Case &H47 'MODULENAMEUNICODE
                     Modules(CurrentModule).Name = GetString(Stream, ndx, Recordlen, True)
                 Case &H1A 'MODULESTREAMNAME
-                    If Not String.IsNullOrWhiteSpace(Modules(CurrentModule).StreamName) Then
+                    If String.IsNullOrWhiteSpace(Modules(CurrentModule).StreamName) Then
                         Modules(CurrentModule).StreamName = GetString(Stream, ndx, Recordlen, False)
                     End If
                 Case &H32 'MODULESTREAMNAMEUNICODE
                     Modules(CurrentModule).StreamName = GetString(Stream, ndx, Recordlen, True)
                 Case &H1C 'MODULEDOCSTRING
-                    If Not String.IsNullOrWhiteSpace(Modules(CurrentModule).Description) Then
+                    If String.IsNullOrWhiteSpace(Modules(CurrentModule).Description) Then
                         Modules(CurrentModule).Description = GetString(Stream, ndx, Recordlen, False)
                     End If
                 Case &H48 'MODULEDOCSTRINGUNICODE
@@ -714,7 +716,7 @@ nxtchunk:
         Dim StringOT() As Byte
         ReDim StringOT(size - 1)
         Dim Start As Integer
-        Dim encoding As Encoding = IIf(Unicode, New System.Text.UnicodeEncoding(), New System.Text.UTF8Encoding()) 'encoding based on string type
+        Dim encoding As Encoding = IIf(Unicode, New System.Text.UnicodeEncoding(), System.Text.Encoding.GetEncoding(Project.Codepage)) 'encoding based on string type
         Start = ndx
         For ndx = Start To Start + size - 1
             StringOT(ndx - Start) = Stream(ndx)

@@ -22,7 +22,7 @@ Public Class VbaComponentFinder
     Protected Overridable Sub Dispose(disposing As Boolean)
         If isDisposed = False Then
             ' Nothing is opened until VbaFileStream is first read.
-            If disposing AndAlso stream IsNot Nothing Then
+            If disposing Then
                 For Each d In disposables
                     d.Dispose()
                 Next

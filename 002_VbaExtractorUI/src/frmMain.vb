@@ -12,8 +12,8 @@ Public Class frmMain
             txtSourceFile.Text = My.Settings.SourceFile
             txtDestinationFolder.Text = My.Settings.DestinationFolder
 
-            sourceFileDialogue.InitialDirectory = txtSourceFile.Text
-            destinationFolderDialogue.RootFolder = CInt(txtDestinationFolder.Text)
+            destinationFolderDialogue.SelectedPath = txtDestinationFolder.Text
+            sourceFileDialogue.InitialDirectory = Path.GetDirectoryName(txtSourceFile.Text)
         Catch
         End Try
 
