@@ -519,7 +519,7 @@ nxtchunk:
             Recordlen = GetInt32(Stream, ndx + 2)
             ndx = ndx + 6
             Select Case RecordId
-                Case &H16 'NAME
+                Case RecordType.REFERENCENAME
                     If Not Additional Then
                         If References Is Nothing Then
                             ReDim References(1)
@@ -527,34 +527,34 @@ nxtchunk:
                             ReDim Preserve References(UBound(References) + 1)
                         End If
                     End If
-                Case &H3E
+                Case RecordType.REFERENCENAMEUNICODE
                     If Not Additional Then
                         References(UBound(References)) = New ProjectReferences
                         References(UBound(References)).Name = GetString(Stream, ndx, Recordlen, True)
                     Else
                         References(UBound(References)).Control.ExtendedName = GetString(Stream, ndx, Recordlen, True)
                     End If
-                Case &HD 'REGISTEREDLIB
+                Case RecordType.REFERENCEREGISTERED
                     With References(UBound(References))
                         .Type = RecordType.REFERENCEREGISTERED
                         StoreLibid(.Registered.LibId, GetString(Stream, ndx + 4, GetInt32(Stream, ndx), False), LibIdType.LibidTypeOrdinary)
                     End With
-                Case &HE 'PROJECT
+                Case RecordType.REFERENCEPROJECT
                     With References(UBound(References))
                         .Type = RecordType.REFERENCEPROJECT
                         .Project = New ProjectReference()
                         StoreProjectReference(.Project, Stream, ndx)
                     End With
-                Case &H33 'control
+                Case RecordType.REFERENCEORIGINAL 'control
                     With References(UBound(References))
                         .Type = RecordType.REFERENCECONTROL
                         StoreLibid(.Control.LibId(0), GetString(Stream, ndx, Recordlen, False), LibIdType.LibidTypeOrdinary)
                     End With
                     Additional = True
-                Case &H2F 'TwiddledRecordId
+                Case RecordType.REFERENCECONTROL 'Twiddled
                     Recordlen2 = GetInt32(Stream, ndx)
                     StoreLibid(References(UBound(References)).Control.LibId(1), GetString(Stream, ndx + 4, Recordlen2, False), LibIdType.LibidTypeTwiddled)
-                Case &H30 'ExtendedRecordId
+                Case RecordType.REFERENCEEXTENDED
                     Recordlen2 = GetInt32(Stream, ndx)
                     With References(UBound(References)).Control
                         StoreLibid(.LibId(2), GetString(Stream, ndx + 4, Recordlen2, False), LibIdType.LibidTypeExtended)
@@ -582,45 +582,45 @@ nxtchunk:
             Recordlen = GetInt32(Stream, ndx + 2)
             ndx = ndx + 6
             Select Case RecordId
-                Case &HF 'PROJECTMODULES
+                Case RecordType.MODULESCOUNT 'PROJECTMODULES
                     'Module header
                     ReDim Modules(GetInt16(Stream, ndx))
-                Case &H13 'PROJECTCOOKIE
+                Case RecordType.PROJECTCOOKIE
                     'Abort
-                Case &H19 'MODULENAME
+                Case RecordType.MODULENAME
                     CurrentModule = CurrentModule + 1
                     If String.IsNullOrWhiteSpace(Modules(CurrentModule).Name) Then
                         Modules(CurrentModule).Name = GetString(Stream, ndx, Recordlen, False)
                     End If
-                Case &H47 'MODULENAMEUNICODE
+                Case RecordType.MODULENAMEUNICODE
                     Modules(CurrentModule).Name = GetString(Stream, ndx, Recordlen, True)
-                Case &H1A 'MODULESTREAMNAME
+                Case RecordType.MODULESTREAMNAME
                     If String.IsNullOrWhiteSpace(Modules(CurrentModule).StreamName) Then
                         Modules(CurrentModule).StreamName = GetString(Stream, ndx, Recordlen, False)
                     End If
-                Case &H32 'MODULESTREAMNAMEUNICODE
+                Case RecordType.MODULESTREAMNAMEUNICODE
                     Modules(CurrentModule).StreamName = GetString(Stream, ndx, Recordlen, True)
-                Case &H1C 'MODULEDOCSTRING
+                Case RecordType.MODULEDOCSTRING
                     If String.IsNullOrWhiteSpace(Modules(CurrentModule).Description) Then
                         Modules(CurrentModule).Description = GetString(Stream, ndx, Recordlen, False)
                     End If
-                Case &H48 'MODULEDOCSTRINGUNICODE
+                Case RecordType.MODULEDOCSTRINGUNICODE
                     Modules(CurrentModule).Description = GetString(Stream, ndx, Recordlen, True)
-                Case &H31 'MODULEOFFSET
+                Case RecordType.MODULEOFFSET
                     Modules(CurrentModule).Offset = GetInt32(Stream, ndx)
-                Case &H1E
+                Case RecordType.MODULEHELPCONTEXT
                     Modules(CurrentModule).HelpContext = GetInt32(Stream, ndx)
-                Case &H2C
+                Case RecordType.MODULECOOKIE
                     'Do nothing
-                Case &H21 'MODULETYPEPROCEDURAL
+                Case RecordType.MODULETYPEMODULERECORD 'MODULETYPEPROCEDURAL
                     Modules(CurrentModule).Type = ModuleType.ModuleTypeModule
-                Case &H22 'MODULETYPEDOCUMENT
+                Case RecordType.MODULETYPECLASSMODULERECORD 'MODULETYPEDOCUMENT
                     Modules(CurrentModule).Type = ModuleType.ModuleTypeClassModule
-                Case &H25 'MODULEREADONLY
+                Case RecordType.MODULEREADONLY
                     Modules(CurrentModule).ReadOnly = True
-                Case &H28 'MODULEPRIVATE
+                Case RecordType.MODULEPRIVATE
                     Modules(CurrentModule).Private = True
-                Case &H2B 'RECORD TERMINATOR
+                Case RecordType.MODULETERMINATOR
                     'Module complete, do nothing
                 Case Else
                     ProjectRecordSeries = ProjectRecordSeries + 1
