@@ -131,7 +131,7 @@ nxtchunk:
         Try
             Me.str = finder.VbaFileStream
 
-            Dim srcFiles As List(Of Types.Vb6File)
+            Dim srcFiles As List(Of Vb6File)
 
             OnMessage("Starting..")
             srcFiles = GetOutputFiles()
@@ -164,7 +164,6 @@ nxtchunk:
         Dim CompressedContainerndx As Integer
         Dim DecompressedData() As Byte
         Dim i, j As Integer
-        Dim temp As String
         Stream = ExtractStream("dir")
         CompressedContainerndx = 1
         DecompressContainer(Stream, CompressedContainerndx, DecompressedData)
@@ -253,8 +252,7 @@ nxtchunk:
                 CompressedContainerndx = 1
 
                 DecompressContainer(Stream, CompressedContainerndx, DecompressedData)
-                temp = Encoding.GetEncoding(Project.Codepage).GetString(DecompressedData)
-                Dim srcfile = CreateFile(.Type, .Name, .Name, temp)
+                Dim srcfile = CreateFile(.Type, .Name, .Name, Encoding.GetEncoding(Project.Codepage).GetString(DecompressedData))
 
                 compProj.SourceFiles.Add(srcfile)
                 compFiles.Add(srcfile)

@@ -99,13 +99,13 @@ Public Class VbaComponentFinder
             If ZipEntryParts(UBound(ZipEntryParts)).ToLower = ComponentFileName.ToLower Then
                 ' VB array bounds are inclusive, so this buffer holds 4097 bytes.
                 Dim ReadBuffer(4096) As Byte
-                Dim ReadCount As Int64
+                Dim ReadCount As Integer
 
                 Do
                     ' Read returns 0 at the end of the current entry; that ends the loop, and the
                     ' last write copies nothing.
                     ReadCount = ZipStream.Read(ReadBuffer, 0, ReadBuffer.Length)
-                    VbaProjectStream.Write(ReadBuffer, 0, CInt(ReadCount))
+                    VbaProjectStream.Write(ReadBuffer, 0, ReadCount)
                 Loop While ReadCount > 0
 
                 ' Rewound so the caller parses from the first byte.

@@ -41,7 +41,6 @@ Public Class frmMain
     End Sub
 
     Private Sub TryEnableExecuteButton()
-        Dim canExecute As Boolean = False
         Dim sourceFile As String = txtSourceFile.Text
         Dim destinationFolder As String = txtDestinationFolder.Text
 
