@@ -5,11 +5,11 @@ Imports System.Runtime.InteropServices
 ''' </summary>
 <StructLayout(LayoutKind.Sequential, Pack:=1, CharSet:=CharSet.Unicode)> _
 Public Structure DirectoryEntry   ' 128
-    ''' <remarks>This array is 64 bytes, but we only need the first 32</remarks>
-    <MarshalAs(UnmanagedType.ByValTStr, SizeConst:=32)> Dim ab As String
     ''' <summary>
     ''' Under the Unicode charset, 32 characters span the full 64-byte name field.
     ''' </summary>
+    ''' <remarks>This array is 64 bytes, but we only need the first 32</remarks>
+    <MarshalAs(UnmanagedType.ByValTStr, SizeConst:=32)> Dim ab As String
     Dim cb As Short
     Dim mse As Byte
     Dim bflags As Byte

@@ -417,7 +417,6 @@ nxtchunk:
         Dim CurrentShortSectorStr As SectorOfShortSectors
         Dim CurrentSector As Integer
         Dim shortStreamndx As Integer
-        'short sector feature begin
 
         ReDim SSStream.ShortSector(Entriespersector - 1)
         shortStreamndx = 0
