@@ -95,21 +95,21 @@ Public Class frmMain
             Dim parser As New Extractor(sourceFile)
             AddHandler parser.Message, Sub(o, args) txtDebug.AppendText(args.Message + vbCrLf)
 
-            For Each module1 As Vb6File In parser.Execute
-                Dim filePath As String = Path.Combine(destinationFolder, module1.FileName + module1.FileExtension)
+            For Each outputFile As Vb6File In parser.Execute
+                Dim filePath As String = Path.Combine(destinationFolder, outputFile.FileName + outputFile.FileExtension)
 
                 ' Module names come from the document, so a file whose resolved path leaves the
                 ' destination is skipped and logged, not written.
                 If Not IsInsideFolder(destinationFolder, filePath) Then
                     txtDebug.AppendText(String.Format("Skipping module {0}: file name does not stay inside the destination folder{1}", _
-                                                module1.FileName, vbCrLf))
+                                                outputFile.FileName, vbCrLf))
                     Continue For
                 End If
 
                 txtDebug.AppendText(String.Format("Writing file {0}{1}", _
                                             filePath, vbCrLf))
 
-                File.WriteAllText(filePath, module1.Code)
+                File.WriteAllText(filePath, outputFile.Code)
             Next
         Catch Ex As Exception
             OnError(Ex.Message)
